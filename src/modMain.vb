@@ -47,11 +47,11 @@ Module modMain
             End If
             Dim sTransID As String = ""
             g_Settings.TryGetValue("TransID", sTransID)
-            If webRegister(If(sTransID, "")) Then
-                MsgBox(g_sAppName & " has been installed. Start Excel to use it.", MsgBoxStyle.Information, g_sAppName)
-            Else
-                MsgBox(g_sAppName & " has been installed. Start Excel to use it." & vbCrLf & "The installation could not be registered on the web.", MsgBoxStyle.Information, g_sAppName)
+            Dim sDone As String = g_sAppName & " has been installed. Start Excel to use it."
+            If Not webRegister(If(sTransID, "")) Then
+                sDone &= vbCrLf & "The installation could not be registered on the web."
             End If
+            MsgBox(sDone, MsgBoxStyle.Information, g_sAppName)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, g_sAppName)
         End Try
