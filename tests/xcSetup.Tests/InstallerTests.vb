@@ -47,6 +47,7 @@ Public Class InstallerTests
         Assert.Equal(3, Registry.LocalMachine.OpenSubKey(sAddinsKey).GetValue("LoadBehavior"))
         Dim regUninstall As RegistryKey = Registry.LocalMachine.OpenSubKey(sUninstallKey)
         Assert.Equal("2.1.0.0", regUninstall.GetValue("DisplayVersion"))
+        Assert.Equal(CInt(New FileInfo(sAppFold & "/xCELLcolor.dll").Length / 1024), regUninstall.GetValue("EstimatedSize"))
         Assert.EndsWith("PRIBEVIO\xcSetup.exe", CStr(regUninstall.GetValue("UninstallString")))
 
         uninstallApp(2, sAppFold, sSetFold)
