@@ -308,7 +308,7 @@ Module modInstaller
             Dim moduleProcess As ProcessModule
             Dim moduleEnumerator As System.Collections.IEnumerator
             moduleEnumerator = singleProcess.Modules.GetEnumerator
-            While moduleEnumerator.MoveNext
+            While moduleEnumerator IsNot Nothing AndAlso moduleEnumerator.MoveNext
                 moduleProcess = CType(moduleEnumerator.Current, ProcessModule)
                 If Not moduleProcess Is Nothing Then
                     ' This matches any loaded module whose name contains both "excel" and ".exe",
