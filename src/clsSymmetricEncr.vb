@@ -18,19 +18,17 @@ Public Class clsSymmetricEncr
     Public Shared gSalt As String
 
     ''' <summary>
-    ''' Encrypts the stream's whole buffer, not only its Length bytes: createSettingsFile
-    ''' memory-protects all of it.
+    ''' Encrypts the stream's Length bytes.
     ''' </summary>
     Public Shared Function EncryptString2(ByVal msClear As MemoryStream, ByVal abKey As Byte(), ByVal secPassword As SecureString, ByVal iKeySize As Integer) As Byte()
-        Dim abClear As Byte() = msClear.GetBuffer()
+        Dim abClear As Byte() = msClear.ToArray()
         Using algSymmetric As SymmetricAlgorithm = CreateAlgorithm(abKey, secPassword, Nothing, iKeySize)
             Return algSymmetric.CreateEncryptor().TransformFinalBlock(abClear, 0, abClear.Length)
         End Using
     End Function
 
     ''' <summary>
-    ''' Decrypts into a stream whose buffer is exactly the decrypted bytes and may be read with
-    ''' GetBuffer, as ReadSettingsFromFile unprotects it in place.
+    ''' Decrypts into a stream of the decrypted bytes.
     ''' </summary>
     Public Shared Function DecyrptString2(ByVal abCipher As Byte(), ByVal abKey As Byte(), ByVal secPassword As SecureString, ByVal abIV As Byte(), ByVal iKeySize As Integer) As MemoryStream
         Using algSymmetric As SymmetricAlgorithm = CreateAlgorithm(abKey, secPassword, abIV, iKeySize)

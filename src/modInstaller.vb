@@ -379,10 +379,6 @@ Module modInstaller
                 clsSymmetricEncr.AlgorithmName = "RIJNDAEL"
                 clsSymmetricEncr.gSalt = "VKCqk8uGEmqGkUz7ovhlByBZJqbJEvnO7wSFn2gUJ9Qa"
                 Dim msDecrypted As System.IO.MemoryStream = clsSymmetricEncr.DecyrptString2(System.Security.Cryptography.ProtectedData.Unprotect(File.ReadAllBytes(sSetFile), Nothing, DataProtectionScope.LocalMachine), Nothing, secstrPassword, Nothing, 0)
-                ' Undoes the ProtectedMemory.Protect that createSettingsFile applies before
-                ' encrypting. The layers come off in reverse order: DPAPI at machine scope, then
-                ' the machine-ID cipher, then memory protection.
-                ProtectedMemory.Unprotect(msDecrypted.GetBuffer(), MemoryProtectionScope.SameLogon)
 
                 Dim xmlSetDoc As New XmlDocument()
                 xmlSetDoc.PreserveWhitespace = True
@@ -465,11 +461,11 @@ Module modInstaller
 
             ' Adapt size of output memory stream if too small.
             msSettingsXML.Capacity = (CInt(msSettingsXML.Capacity / 16) + 1) * 16
-            ProtectedMemory.Protect(msSettingsXML.GetBuffer(), MemoryProtectionScope.SameLogon)
 
-            ' The stream's buffer is memory-protected at this point, so the bytes encrypted here
-            ' are protected bytes and not plain XML.
+            ' The plain XML is encrypted. Memory protection holds only in this logon session, so it
+            ' covers the buffer left in memory and is not saved to disk.
             Dim aes_SetData As Byte() = clsSymmetricEncr.EncryptString2(msSettingsXML, Nothing, secstrPassword, 0)
+            ProtectedMemory.Protect(msSettingsXML.GetBuffer(), MemoryProtectionScope.SameLogon)
 
             msSettingsXML.Flush()
             msSettingsXML.Dispose()

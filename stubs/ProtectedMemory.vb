@@ -4,7 +4,7 @@
 Imports System.Security.Cryptography
 
 ''' <summary>
-''' Protects bytes in place with a key bound to the current user; Unprotect gives them back.
+''' Protects bytes in place with a key bound to the current user.
 ''' </summary>
 Public NotInheritable Class ProtectedMemory
 
@@ -12,11 +12,7 @@ Public NotInheritable Class ProtectedMemory
         Transform(userData, scope)
     End Sub
 
-    Public Shared Sub Unprotect(ByVal userData As Byte(), ByVal scope As MemoryProtectionScope)
-        Transform(userData, scope)
-    End Sub
-
-    ' XOR with a key stream hashed from the user's name and the scope: applied twice, it is undone.
+    ' XOR with a key stream hashed from the user's name and the scope.
     Private Shared Sub Transform(ByVal userData As Byte(), ByVal scope As MemoryProtectionScope)
         If userData.Length = 0 OrElse userData.Length Mod 16 <> 0 Then
             Throw New CryptographicException("The length of the data to protect must be a multiple of 16 bytes.")

@@ -121,6 +121,13 @@ Public Class InstallerTests
         Assert.Equal("Trial", dicSettings("LicType"))
         Assert.Equal("", dicSettings("TransID"))
         Assert.InRange(Date.Parse(dicSettings("FileCreateDate")), Now.AddMinutes(-1), Now)
+        ' Nothing bound to this logon session is saved: under DPAPI and the machine-ID cipher lies the XML.
+        Dim secMachineID As New System.Security.SecureString()
+        For Each cMachKey As Char In generateMachineID()
+            secMachineID.AppendChar(cMachKey)
+        Next
+        Dim msXml As MemoryStream = clsSymmetricEncr.DecyrptString2(ProtectedData.Unprotect(File.ReadAllBytes(sFile), Nothing, DataProtectionScope.LocalMachine), Nothing, secMachineID, Nothing, 0)
+        Assert.Contains("<TryCnt>00</TryCnt>", Text.Encoding.UTF8.GetString(msXml.ToArray()))
     End Sub
 
     <Fact>
