@@ -270,9 +270,9 @@ Module modInstaller
 
             ' move license file to RoamingApp for transfer to next install
             sSlicFile = g_setFold & "\license.xml"
-            ' g_Settings must contain LicType. Otherwise the lookup throws and the outer catch
-            ' skips the file removal below.
-            If File.Exists(sSlicFile) And Not g_Settings("LicType").Equals("Trial") Then
+            ' Without LicType in g_Settings the licence stays where it is, and the files are still
+            ' removed below.
+            If File.Exists(sSlicFile) AndAlso g_Settings.ContainsKey("LicType") AndAlso Not g_Settings("LicType").Equals("Trial") Then
                 ' Clearing read-only first keeps the temp copy writable, so a later overwrite and
                 ' the Delete in installApp can succeed.
                 File.SetAttributes(sSlicFile, FileAttributes.Normal)
@@ -284,7 +284,7 @@ Module modInstaller
                 Case 2 ' remove all app files
                     ' Directory.Delete fails on read-only files, so this attribute is cleared
                     ' first.
-                    File.SetAttributes(g_appFold & "\eula.txt", FileAttributes.Normal)
+                    If File.Exists(g_appFold & "\eula.txt") Then File.SetAttributes(g_appFold & "\eula.txt", FileAttributes.Normal)
                     Directory.Delete(g_appFold, True)
                 Case Else ' remove only DLL
                     For Each models As String In Directory.GetFiles(g_appFold)
