@@ -146,8 +146,10 @@ Module modInstaller
                     ' os and excel versions are the same
                     sCLSID = "CLSID\" & regKey.GetValue("").ToString() & "\InprocServer32"
                 End If
+                regKey.Close()
                 regKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(sCLSID, False)
                 g_dicInstallChecks.Add("CDB", regKey.GetValue("CodeBase").ToString())
+                regKey.Close()
 
             Catch ex As System.Exception
                 g_dicInstallChecks.Add("CDB", "ERROR")
@@ -156,18 +158,20 @@ Module modInstaller
 
             ' Excel add-ins key
             Dim regKeyWrite As Microsoft.Win32.RegistryKey
-            regKeyWrite = Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Office\Excel\Addins\xCELLcolor.Connect", RegistryKeyPermissionCheck.ReadWriteSubTree)
             ' account for a 64 bit os with a 32 bit excel
             If CDbl(g_dicInstallChecks.Item("OSArch")) = 64 And CDbl(g_dicInstallChecks.Item("ExcelArch")) = 32 Then
                 ' In the 64-bit OS with 32-bit Excel case, the values below go only to this
                 ' Wow6432Node key.
                 regKeyWrite = Registry.LocalMachine.CreateSubKey("SOFTWARE\Wow6432Node\Microsoft\Office\Excel\Addins\xCELLcolor.Connect", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            Else
+                regKeyWrite = Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Office\Excel\Addins\xCELLcolor.Connect", RegistryKeyPermissionCheck.ReadWriteSubTree)
             End If
             ' Write the name of the add-in
             regKeyWrite.SetValue("FriendlyName", g_sAppName, Microsoft.Win32.RegistryValueKind.String)
             regKeyWrite.SetValue("Description", "Microsoft Office Excel 2007/2010/2013/2016 Add-In that adds functions for summing and counting cells based on background or font color.", Microsoft.Win32.RegistryValueKind.String)
             ' load on startup
             regKeyWrite.SetValue("LoadBehavior", 3, Microsoft.Win32.RegistryValueKind.DWord)
+            regKeyWrite.Close()
 
             ' add to programs and features--uninstall
             Dim regUninstall As Microsoft.Win32.RegistryKey
@@ -185,6 +189,7 @@ Module modInstaller
             ' EstimatedSize is in kilobytes, and 0.000976562 is about 1/1024. For example, 204800
             ' bytes gives 199.9998, which is stored as 200.
             regUninstall.SetValue("EstimatedSize", CDbl(myfi.Length * 0.000976562), RegistryValueKind.DWord)
+            regUninstall.Close()
 
             ' create settings file
             Try
