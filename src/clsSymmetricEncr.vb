@@ -33,7 +33,7 @@ Public Class clsSymmetricEncr
     Public Shared Function DecyrptString2(ByVal abCipher As Byte(), ByVal abKey As Byte(), ByVal secPassword As SecureString, ByVal abIV As Byte(), ByVal iKeySize As Integer) As MemoryStream
         Using algSymmetric As SymmetricAlgorithm = CreateAlgorithm(abKey, secPassword, abIV, iKeySize)
             Dim abClear As Byte() = algSymmetric.CreateDecryptor().TransformFinalBlock(abCipher, 0, abCipher.Length)
-            Return New MemoryStream(abClear, 0, abClear.Length, True, True)
+            Return New MemoryStream(abClear)
         End Using
     End Function
 
