@@ -108,7 +108,7 @@ Module modInstaller
                 Dim sRegAsm As String = "\Microsoft.NET\Framework\" & sFWVer & "\Regasm.exe"
                 ' check for 64 bit excel versions
                 If CDbl(g_dicInstallChecks.Item("ExcelArch")) = 64 Then
-                    sRegAsm = "\" & "Microsoft.NET\Framework64\" & sFWVer & "\Regasm.exe"
+                    sRegAsm = "\Microsoft.NET\Framework64\" & sFWVer & "\Regasm.exe"
                 End If
                 Dim psi As System.Diagnostics.ProcessStartInfo = New System.Diagnostics.ProcessStartInfo(Environment.GetEnvironmentVariable("windir") & sRegAsm) ' Specify exe name.
                 psi.UseShellExecute = False
@@ -242,10 +242,10 @@ Module modInstaller
                 If File.Exists(g_appFold & "\xCELLcolor.dll") Then
 
                     Dim sFWVer As String = System.Runtime.InteropServices.RuntimeEnvironment.GetSystemVersion().ToString()
-                    Dim sRegAsm As String = "\" & "Microsoft.NET\Framework\" & sFWVer & "\" & "Regasm.exe"
+                    Dim sRegAsm As String = "\Microsoft.NET\Framework\" & sFWVer & "\Regasm.exe"
                     ' check for 64 bit excel versions
                     If CDbl(g_dicInstallChecks.Item("ExcelArch")) = 64 Then
-                        sRegAsm = "\" & "Microsoft.NET\Framework64\" & sFWVer & "\" & "Regasm.exe"
+                        sRegAsm = "\Microsoft.NET\Framework64\" & sFWVer & "\Regasm.exe"
                     End If
 
                     ' unregister the com plugin
@@ -637,7 +637,7 @@ Module modInstaller
             ' The MID is the machine ID without dashes followed by "COL", from characters 5 to 7
             ' of g_sAppName. The response is not checked, so True only means the request raised no
             ' error.
-            Dim strResponse As String = xcSetup.modWebRequest.getWebRequest("" & "http://downloads.vendor.example/thankyou.html" & "?MID=" & xcSetup.modGetSystemInfo.generateMachineID.Replace("-", "") & g_sAppName.Substring(5, 3).ToUpper, False, "GET", Nothing, "Mozilla/5.0 (compatible; MSIE 9.0; Windows NT 6.1; Trident/5.0)", strUser, strPwd, sProxy(1))
+            xcSetup.modWebRequest.getWebRequest("http://downloads.vendor.example/thankyou.html?MID=" & xcSetup.modGetSystemInfo.generateMachineID.Replace("-", "") & g_sAppName.Substring(5, 3).ToUpper, False, "GET", Nothing, "Mozilla/5.0 (compatible; MSIE 9.0; Windows NT 6.1; Trident/5.0)", strUser, strPwd, sProxy(1))
 
             Return True
         Catch ex As Exception
