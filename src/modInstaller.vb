@@ -104,7 +104,7 @@ Module modInstaller
             ' Register the COM Add-In dll
             Try
                 ' The runtime version string names the framework folder that holds Regasm.exe.
-                Dim sFWVer As String = System.Runtime.InteropServices.RuntimeEnvironment.GetSystemVersion().ToString()
+                Dim sFWVer As String = System.Runtime.InteropServices.RuntimeEnvironment.GetSystemVersion()
                 Dim sRegAsm As String = "\Microsoft.NET\Framework\" & sFWVer & "\Regasm.exe"
                 ' check for 64 bit excel versions
                 If CDbl(g_dicInstallChecks.Item("ExcelArch")) = 64 Then
@@ -128,7 +128,7 @@ Module modInstaller
                 pApp.WaitForExit()
                 g_dicInstallChecks.Add("RGA", sResults.ToString())
             Catch ex As System.Exception
-                g_dicInstallChecks.Add("RGA", ex.Message.ToString)
+                g_dicInstallChecks.Add("RGA", ex.Message)
                 Throw New System.Exception("ERROR (200)")
             End Try
 
@@ -181,14 +181,14 @@ Module modInstaller
             ' UninstallString and DisplayIcon point to this executable's name inside the PRIBEVIO
             ' folder under common application data, so the executable must be there for Programs
             ' and Features to launch it.
-            regUninstall.SetValue("UninstallString", g_sCommonAppFldr & "\PRIBEVIO\" & System.Reflection.Assembly.GetExecutingAssembly().GetName().Name.ToString & ".exe", RegistryValueKind.String)
+            regUninstall.SetValue("UninstallString", g_sCommonAppFldr & "\PRIBEVIO\" & System.Reflection.Assembly.GetExecutingAssembly().GetName().Name & ".exe", RegistryValueKind.String)
             regUninstall.SetValue("Publisher", "Contoso Software, LLC", RegistryValueKind.String)
             regUninstall.SetValue("URLInfoAbout", "http://www.vendor.example", RegistryValueKind.String)
             regUninstall.SetValue("DisplayIcon", g_sCommonAppFldr & "\PRIBEVIO\" & Path.GetFileName(System.Reflection.Assembly.GetExecutingAssembly().Location), RegistryValueKind.String)
             Dim myfi As New FileInfo(g_AppFold & "\xCELLcolor.dll")
             ' EstimatedSize is in kilobytes, and 0.000976562 is about 1/1024. For example, 204800
             ' bytes gives 199.9998, which is stored as 200.
-            regUninstall.SetValue("EstimatedSize", CDbl(myfi.Length * 0.000976562), RegistryValueKind.DWord)
+            regUninstall.SetValue("EstimatedSize", myfi.Length * 0.000976562, RegistryValueKind.DWord)
             regUninstall.Close()
 
             ' create settings file
@@ -196,7 +196,7 @@ Module modInstaller
                 createSettingsFile(g_SetFold & "\user.dat")
                 Set_Folder_Permissions(g_SetFold)
             Catch ex As System.Exception
-                g_dicInstallChecks.Add("SET", ex.Message.ToString)
+                g_dicInstallChecks.Add("SET", ex.Message)
                 Throw New System.ApplicationException("ERROR (400) " & ex.Message)
             End Try
 
@@ -223,7 +223,7 @@ Module modInstaller
             Next
             ' The log is written only on failure, as Base64 of UTF-16 text.
             System.IO.File.WriteAllText(g_AppFold & "\INSTALL_LOG.TXT", System.Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(sbAllresults.ToString)))
-            Throw New System.ApplicationException(ex.Message.ToString)
+            Throw New System.ApplicationException(ex.Message)
         End Try
 
     End Sub
@@ -241,7 +241,7 @@ Module modInstaller
                 ' unregister the com dll
                 If File.Exists(g_appFold & "\xCELLcolor.dll") Then
 
-                    Dim sFWVer As String = System.Runtime.InteropServices.RuntimeEnvironment.GetSystemVersion().ToString()
+                    Dim sFWVer As String = System.Runtime.InteropServices.RuntimeEnvironment.GetSystemVersion()
                     Dim sRegAsm As String = "\Microsoft.NET\Framework\" & sFWVer & "\Regasm.exe"
                     ' check for 64 bit excel versions
                     If CDbl(g_dicInstallChecks.Item("ExcelArch")) = 64 Then
@@ -318,7 +318,7 @@ Module modInstaller
                 If Not moduleProcess Is Nothing Then
                     ' This matches any loaded module whose name contains both "excel" and ".exe",
                     ' in any case.
-                    If moduleProcess.ModuleName.ToString.ToLower.Contains("excel") And moduleProcess.ModuleName.ToString.ToLower.Contains(".exe") Then
+                    If moduleProcess.ModuleName.ToLower.Contains("excel") And moduleProcess.ModuleName.ToLower.Contains(".exe") Then
                         isExcelRunning = True
                         ' Exit For leaves the process loop, not just the module loop.
                         Exit For
@@ -628,8 +628,8 @@ Module modInstaller
                     If userData(0).Equals("CANCEL") Then
                         Throw New System.Exception("Proxy Credentials Cancelled.")
                     Else
-                        strUser = userData(0).ToString
-                        strPwd = userData(1).ToString
+                        strUser = userData(0)
+                        strPwd = userData(1)
                     End If
 
                 End If
