@@ -273,7 +273,7 @@ Module modInstaller
             Catch ex As Exception
             End Try
 
-            ' move license file to RoamingApp for transfer to next install
+            ' copy a licence that is not a trial to temp for transfer to the next install
             sSlicFile = g_setFold & "\license.xml"
             ' Without LicType in g_Settings the licence stays where it is, and the files are still
             ' removed below.
@@ -292,9 +292,9 @@ Module modInstaller
                     If File.Exists(g_appFold & "\eula.txt") Then File.SetAttributes(g_appFold & "\eula.txt", FileAttributes.Normal)
                     Directory.Delete(g_appFold, True)
                 Case Else ' remove only DLL
-                    For Each models As String In Directory.GetFiles(g_appFold)
-                        File.SetAttributes(models, FileAttributes.Normal)
-                        File.Delete(models)
+                    For Each sFile As String In Directory.GetFiles(g_appFold)
+                        File.SetAttributes(sFile, FileAttributes.Normal)
+                        File.Delete(sFile)
                     Next
             End Select
         Catch ex As System.Exception
