@@ -592,11 +592,11 @@ Module modInstaller
             Dim objNoneSid As New SecurityIdentifier("S-1-0-0")
 
             ' For built-in SIDs the domain argument plays no part.
-            Dim objCurrentUserSid As New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, objNoneSid)
+            Dim objUsersSid As New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, objNoneSid)
             ' ObjectInherit gives members of the built-in Users group Modify rights on files in
             ' the folder, such as user.dat, without admin rights. Subfolders do not inherit this
             ' rule.
-            Dim objFileSystemAccessRule = New FileSystemAccessRule(objCurrentUserSid, FileSystemRights.Modify, InheritanceFlags.ObjectInherit, PropagationFlags.None, AccessControlType.Allow)
+            Dim objFileSystemAccessRule = New FileSystemAccessRule(objUsersSid, FileSystemRights.Modify, InheritanceFlags.ObjectInherit, PropagationFlags.None, AccessControlType.Allow)
             objDirectorySecurity.AddAccessRule(objFileSystemAccessRule)
             Directory.SetAccessControl(strFolder, objDirectorySecurity)
 
