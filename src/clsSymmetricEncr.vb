@@ -30,7 +30,7 @@ Public Class clsSymmetricEncr
     ''' <summary>
     ''' Decrypts into a stream of the decrypted bytes.
     ''' </summary>
-    Public Shared Function DecyrptString2(ByVal abCipher As Byte(), ByVal abKey As Byte(), ByVal secPassword As SecureString, ByVal abIV As Byte(), ByVal iKeySize As Integer) As MemoryStream
+    Public Shared Function DecryptString2(ByVal abCipher As Byte(), ByVal abKey As Byte(), ByVal secPassword As SecureString, ByVal abIV As Byte(), ByVal iKeySize As Integer) As MemoryStream
         Using algSymmetric As SymmetricAlgorithm = CreateAlgorithm(abKey, secPassword, abIV, iKeySize)
             Dim abClear As Byte() = algSymmetric.CreateDecryptor().TransformFinalBlock(abCipher, 0, abCipher.Length)
             Return New MemoryStream(abClear)

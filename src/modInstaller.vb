@@ -383,7 +383,7 @@ Module modInstaller
 
                 clsSymmetricEncr.AlgorithmName = "RIJNDAEL"
                 clsSymmetricEncr.gSalt = "VKCqk8uGEmqGkUz7ovhlByBZJqbJEvnO7wSFn2gUJ9Qa"
-                Dim msDecrypted As System.IO.MemoryStream = clsSymmetricEncr.DecyrptString2(System.Security.Cryptography.ProtectedData.Unprotect(File.ReadAllBytes(sSetFile), Nothing, DataProtectionScope.LocalMachine), Nothing, secstrPassword, Nothing, 0)
+                Dim msDecrypted As System.IO.MemoryStream = clsSymmetricEncr.DecryptString2(System.Security.Cryptography.ProtectedData.Unprotect(File.ReadAllBytes(sSetFile), Nothing, DataProtectionScope.LocalMachine), Nothing, secstrPassword, Nothing, 0)
 
                 Dim xmlSetDoc As New XmlDocument()
                 xmlSetDoc.PreserveWhitespace = True

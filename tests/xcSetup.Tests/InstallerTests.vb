@@ -126,7 +126,7 @@ Public Class InstallerTests
         For Each cMachKey As Char In generateMachineID()
             secMachineID.AppendChar(cMachKey)
         Next
-        Dim msXml As MemoryStream = clsSymmetricEncr.DecyrptString2(ProtectedData.Unprotect(File.ReadAllBytes(sFile), Nothing, DataProtectionScope.LocalMachine), Nothing, secMachineID, Nothing, 0)
+        Dim msXml As MemoryStream = clsSymmetricEncr.DecryptString2(ProtectedData.Unprotect(File.ReadAllBytes(sFile), Nothing, DataProtectionScope.LocalMachine), Nothing, secMachineID, Nothing, 0)
         Assert.Contains("<TryCnt>00</TryCnt>", Text.Encoding.UTF8.GetString(msXml.ToArray()))
     End Sub
 
