@@ -8,12 +8,8 @@ Imports System.Security.Cryptography
 ''' </summary>
 Public NotInheritable Class ProtectedMemory
 
-    Public Shared Sub Protect(ByVal userData As Byte(), ByVal scope As MemoryProtectionScope)
-        Transform(userData, scope)
-    End Sub
-
     ' XOR with a key stream hashed from the user's name and the scope.
-    Private Shared Sub Transform(ByVal userData As Byte(), ByVal scope As MemoryProtectionScope)
+    Public Shared Sub Protect(ByVal userData As Byte(), ByVal scope As MemoryProtectionScope)
         If userData.Length = 0 OrElse userData.Length Mod 16 <> 0 Then
             Throw New CryptographicException("The length of the data to protect must be a multiple of 16 bytes.")
         End If
